@@ -1271,7 +1271,7 @@ Public Class ConfigGUI
     End Sub
 
 
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         If Not ws Is Nothing Then
             ws.Stop()
             ws = Nothing

@@ -1,0 +1,18 @@
+-- The washmaster database: the state of each tank cleaning machine (TCM).
+CREATE TABLE actTcmStatus (
+  tcmId INTEGER PRIMARY KEY,
+  pitch INTEGER NOT NULL DEFAULT 3,
+  speed INTEGER NOT NULL DEFAULT 0,
+  timeSet INTEGER NOT NULL DEFAULT 0,
+  cargoAfter INTEGER NOT NULL DEFAULT 0,
+  cargoBefore INTEGER NOT NULL DEFAULT 0,
+  washMedia INTEGER NOT NULL DEFAULT 0,
+  angleMax INTEGER NOT NULL DEFAULT 0,
+  angleMin INTEGER NOT NULL DEFAULT 0,
+  isSet INTEGER NOT NULL DEFAULT 0,
+  isRunning INTEGER NOT NULL DEFAULT 0,
+  timeBegin TEXT NOT NULL DEFAULT '',
+  offlineTCM INTEGER NOT NULL DEFAULT 0,
+  moteMAC TEXT NOT NULL DEFAULT ''
+);
+INSERT INTO actTcmStatus (tcmId, moteMAC) VALUES (1, '00-17-0D-00-00-38-01-01'), (2, '00-17-0D-00-00-38-01-02'), (3, ''), (4, '');
