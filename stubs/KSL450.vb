@@ -13,7 +13,10 @@ Namespace Global.KSL450
     ''' </summary>
     Friend Module Ship
         Private elements As List(Of Dictionary(Of String, String))
-        Friend FileName As String
+
+        Friend Function FileName() As String
+            Return Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "conf*.ksl")(0)
+        End Function
 
         Friend Function Items(kind As String) As List(Of Dictionary(Of String, String))
             SyncLock GetType(Ship)
@@ -23,9 +26,8 @@ Namespace Global.KSL450
         End Function
 
         Private Sub Load()
-            FileName = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "conf*.ksl")(0)
             elements = New List(Of Dictionary(Of String, String))
-            For Each line In File.ReadAllLines(FileName)
+            For Each line In File.ReadAllLines(FileName())
                 Dim words = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 If words.Length = 0 OrElse words(0).StartsWith("#") Then Continue For
                 Dim e As New Dictionary(Of String, String) From {{"kind", words(0)}}
@@ -37,7 +39,7 @@ Namespace Global.KSL450
         End Sub
 
         Friend Sub Save()
-            File.WriteAllLines(FileName, elements.Select(Function(e) String.Join(" ", e.Select(Function(p) If(p.Key = "kind", p.Value, p.Key & "=" & p.Value)))))
+            File.WriteAllLines(FileName(), elements.Select(Function(e) String.Join(" ", e.Select(Function(p) If(p.Key = "kind", p.Value, p.Key & "=" & p.Value)))))
         End Sub
 
         Friend Function Item(kind As String, ref As Object) As Dictionary(Of String, String)
@@ -132,8 +134,7 @@ Namespace Global.KSL450
 
     Public Class clsKSLData
         Public Function GetKSLFileName(ByRef name As String) As Short
-            Items("ship")
-            name = Ship.FileName
+            name = Ship.FileName()
             Return 1
         End Function
 

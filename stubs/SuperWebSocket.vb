@@ -102,7 +102,7 @@ Namespace Global.SuperWebSocket
         Public Event SessionClosed(session As WebSocketSession, value As SuperSocket.SocketBase.CloseReason)
 
         Public Function Setup(rootConfig As Object, config As SuperSocket.SocketBase.Config.ServerConfig, socketServerFactory As Object,
-                              a As Object, b As Object, c As Object, d As Object) As Boolean
+                              ParamArray unused As Object()) As Boolean
             Me.config = config
             Dim address As IPAddress = If(config.Ip = "Any", IPAddress.Any, IPAddress.Parse(config.Ip))
             server = New WebSocketSharp.Server.WebSocketServer(address, config.Port)
