@@ -46,17 +46,12 @@ Namespace Global.SuperWebSocket
     Public Class WebSocketSession
         Friend Behavior As SessionBehavior
         Friend LastActiveTime As DateTime = DateTime.Now
-        Friend RemoteEndPointAtOpen As IPEndPoint
+        ''' <summary>Taken at open, so it can still be read once the connection is closed.</summary>
+        Public RemoteEndPoint As IPEndPoint
 
         Public ReadOnly Property SessionID As String
             Get
                 Return Behavior.ID
-            End Get
-        End Property
-
-        Public ReadOnly Property RemoteEndPoint As IPEndPoint
-            Get
-                Return RemoteEndPointAtOpen
             End Get
         End Property
 
@@ -76,7 +71,7 @@ Namespace Global.SuperWebSocket
 
         Protected Overrides Sub OnOpen()
             session.Behavior = Me
-            session.RemoteEndPointAtOpen = Context.UserEndPoint
+            session.RemoteEndPoint = Context.UserEndPoint
             Server.Opened(session)
         End Sub
 
@@ -107,6 +102,7 @@ Namespace Global.SuperWebSocket
             Dim address As IPAddress = If(config.Ip = "Any", IPAddress.Any, IPAddress.Parse(config.Ip))
             server = New WebSocketSharp.Server.WebSocketServer(address, config.Port)
             server.ReuseAddress = True
+            ' The per-message deflate offer of clients is not taken up: they get plain text frames.
             server.AddWebSocketService(Of SessionBehavior)("/", Sub(behavior)
                                                                      behavior.Server = Me
                                                                      behavior.IgnoreExtensions = True
