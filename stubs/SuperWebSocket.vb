@@ -65,8 +65,12 @@ Namespace Global.SuperWebSocket
         Friend Server As WebSocketServer
         Private session As New WebSocketSession
 
+        ''' <summary>A message to a connection that is no longer open is dropped; its close event follows.</summary>
         Friend Sub SendText(message As String)
-            Send(message)
+            Try
+                Send(message)
+            Catch ex As InvalidOperationException
+            End Try
         End Sub
 
         Protected Overrides Sub OnOpen()

@@ -42,6 +42,42 @@ Public Class ProgramTests
             Assert.NotNull(again.Reply("setReportData"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J2_SubscribedClientsThatDropDuringThePushDoNotEndTheProgram()
+        Using c As New Client(program.WsPort)
+            c.Send("{""setTcmSubscriptionOn"":0}")
+            Dim dropping = Enumerable.Range(1, 6).Select(Function(i) RawSubscriber()).ToList
+            Thread.Sleep(500)
+            Assert.NotNull(c.Reply("setTcmSubscriptionData", 10))
+            ' The push has reached the first session and goes on to the others: they drop now.
+            For Each tcp In dropping
+                tcp.Client.LingerState = New Net.Sockets.LingerOption(True, 0)
+                tcp.Close()
+            Next
+            Assert.NotNull(c.Reply("setTcmSubscriptionData", 10))
+        End Using
+        Assert.False(program.Program.HasExited)
+        Using other As New Client(program.WsPort)
+            other.Ask("{""getTcmData"":{""tcmId"":1}}", "setTcmData")
+        End Using
+    End Sub
+
+    ''' <summary>A client on a bare socket that subscribes and can go away without a close frame.</summary>
+    Private Function RawSubscriber() As Net.Sockets.TcpClient
+        Dim tcp As New Net.Sockets.TcpClient("127.0.0.1", program.WsPort)
+        Dim stream = tcp.GetStream
+        Dim request = Text.Encoding.ASCII.GetBytes("GET / HTTP/1.1" & vbCrLf & "Host: 127.0.0.1:" & program.WsPort & vbCrLf & "Upgrade: websocket" & vbCrLf &
+                                                   "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ==" & vbCrLf &
+                                                   "Sec-WebSocket-Version: 13" & vbCrLf & vbCrLf)
+        stream.Write(request, 0, request.Length)
+        stream.Read(New Byte(1023) {}, 0, 1024)
+        ' A masked text frame whose mask key is zero, so the payload stands as it is.
+        Dim frame As New List(Of Byte) From {&H81, CByte(&H80 Or 26), 0, 0, 0, 0}
+        frame.AddRange(Text.Encoding.ASCII.GetBytes("{""setTcmSubscriptionOn"":0}"))
+        stream.Write(frame.ToArray, 0, frame.Count)
+        Return tcp
+    End Function
 End Class
 
 Public Class RestartTests
