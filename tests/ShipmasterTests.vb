@@ -88,8 +88,9 @@ Public Class ShipmasterTests
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Assert.Equal({2, 4, 2, 0}, Plc.Read(program.ShipmasterPort, StartAddress, 4))
-            Plc.Write(program.ShipmasterPort, StartAddress, 0, 0, 0, 1)
             c.Send("{""initSmPLC"":0}")
+            ' The PLC publishes its layout again on the handshake; the program reads it and clears the flag.
+            Assert.True(Eventually.Within(30, Function() Register(StartAddress + 3) = 1))
             Assert.True(Eventually.Within(30, Function() Plc.Read(program.ShipmasterPort, StartAddress, 4).SequenceEqual({2, 4, 2, 0})))
             WaitForSetupCaches(c)
         End Using
@@ -102,12 +103,8 @@ Public Class ShipmasterTests
             c.Send("{""setSmValveSubscriptionOn"":0}")
             ' The stand-in ship's alarm list holds a radar sensor failure, 01RS.
             Assert.Equal(1, CInt(JToken.Parse(c.Reply("setSmValveSubscriptionData"))(4)("status")))
-            Dim heartbeat = 0
-            Assert.True(Eventually.Within(40, Function()
-                                                  heartbeat += 1
-                                                  Plc.Write(program.ShipmasterPort, 10300, heartbeat)
-                                                  Return CInt(JToken.Parse(c.Reply("setSmValveSubscriptionData"))(5)("status")) = 0
-                                              End Function))
+            ' The stand-in PLC moves its heartbeat register.
+            Assert.True(Eventually.Within(40, Function() CInt(JToken.Parse(c.Reply("setSmValveSubscriptionData"))(5)("status")) = 0))
             c.Send("{""setSmValveSubscriptionOff"":0}")
         End Using
     End Sub

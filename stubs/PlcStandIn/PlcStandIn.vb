@@ -1,7 +1,10 @@
 ' Stand-in for the Washmaster and Shipmaster PLCs, which are devices. A plain Modbus TCP server:
 ' it answers read holding registers (function 3) and write multiple registers (function 16) on one
 ' table of registers, shared by every port it listens on, and runs no PLC program: it stores what
-' is written and answers what is read.
+' is written and answers what is read. A register file with a line "handshake address" (the
+' Shipmaster PLC's) also plays the PLC's part of the handshake: the handshake word 2 written at that
+' address publishes the layout again (address + 3 set to 1), and the heartbeat register that the
+' layout names (address + 18) counts up once a second.
 ' Usage: PlcStandIn <register file> <port> [<port> ...]
 ' The register file holds the first values, a line "address value [value ...]" giving the values
 ' of consecutive registers from that address; lines starting with # are comments.
@@ -12,15 +15,25 @@ Imports System.Threading
 
 Module PlcStandIn
     Private registers As New Dictionary(Of Integer, UShort)
+    Private handshake As Integer = -1
 
     Sub Main(args As String())
         For Each line In File.ReadAllLines(args(0))
             Dim words = line.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
             If words.Length < 2 OrElse words(0).StartsWith("#") Then Continue For
+            If words(0) = "handshake" Then
+                handshake = CInt(words(1))
+                Continue For
+            End If
             For i = 1 To words.Length - 1
                 registers(CInt(words(0)) + i - 1) = CUShort(words(i))
             Next
         Next
+        If handshake >= 0 Then
+            Dim heartbeat As New Thread(AddressOf Beat)
+            heartbeat.IsBackground = True
+            heartbeat.Start()
+        End If
         For Each port In args.Skip(1)
             Dim listener As New TcpListener(IPAddress.Loopback, CInt(port))
             listener.Start()
@@ -28,6 +41,18 @@ Module PlcStandIn
             accepter.Start()
             Console.WriteLine("PLC stand-in listening on port " & port)
         Next
+    End Sub
+
+    Private Sub Beat()
+        Do
+            Thread.Sleep(1000)
+            SyncLock registers
+                Dim address = registers(handshake + 18)
+                Dim value As UShort = 0
+                registers.TryGetValue(address, value)
+                registers(address) = CUShort((value + 1) And &HFFFF)
+            End SyncLock
+        Loop
     End Sub
 
     Private Sub Accept(listener As TcpListener)
@@ -76,6 +101,7 @@ Module PlcStandIn
                     For i = 0 To count - 1
                         registers(start + i) = CUShort(CInt(pdu(6 + 2 * i)) << 8 Or pdu(7 + 2 * i))
                     Next
+                    If start = handshake AndAlso registers(start) = 2 Then registers(handshake + 3) = 1
                     Return pdu.Take(5).ToArray
                 Case Else
                     Return {CByte(pdu(0) Or &H80), 1}
