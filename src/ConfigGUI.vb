@@ -21,7 +21,7 @@ Public Class ConfigGUI
 
     Private dataManager As DataManager
     Private ksl As KSL450Manager
-    Private mbscan As ModbusManager
+    Private WithEvents mbscan As ModbusManager
 
     Private smPLC As ShipmasterPLCManager
 
@@ -132,7 +132,7 @@ Public Class ConfigGUI
         End Try
     End Sub
 
-    Public Sub disp()
+    Public Sub disp() Handles mbscan.DisposedEvent
         SetText(txtClientCount.Text, "Modbus was disconnected")
         btnStartServer.Enabled = True
     End Sub

@@ -10,7 +10,7 @@ Imports System.IO
 ''' </summary>
 Public Class ModbusManager
     Implements IDisposable
-    Private mbTcpClient As MBTcpClient     ' The Modbus Master instance
+    Private WithEvents mbTcpClient As MBTcpClient     ' The Modbus Master instance
     Private regarea As MBTcpClient.HoldingRegArea
     ''' <summary>
     ''' These defaults apply when the config file has no ModbusMaster element with attributes. The
@@ -78,7 +78,7 @@ Public Class ModbusManager
             End Select
         Loop
     End Sub
-    Private Sub disconnected(ByVal err As String)
+    Private Sub disconnected(ByVal err As String) Handles mbTcpClient.ConnectionLost
         Console.WriteLine("Modbus connection was lost")
         regarea = Nothing
         mbTcpClient.Close()

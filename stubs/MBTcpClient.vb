@@ -1,7 +1,7 @@
 ' Stand-in for the PLC makers' Modbus TCP master libraries (KA.MasterInterface and
 ' BELNOTEC.MasterInterface), which cannot be had here. It carries only the members the program
 ' calls: a poll thread started by Connect reads holding registers (function 3) into the register
-' area and sends its staged writes (function 16).
+' area and sends its staged writes (function 16), until Close or until the connection is lost.
 Imports System.Net.Sockets
 Imports System.Threading
 
@@ -13,6 +13,9 @@ Namespace Global.KA.MasterInterface
         Private area As HoldingRegArea
         Private transactionId As UShort
         Private writes As New Queue(Of Tuple(Of Byte, Integer, UShort()))
+
+        ''' <summary>Raised with the error text when the connection fails or the PLC closes it; not after Close.</summary>
+        Public Event ConnectionLost(err As String)
 
         ''' <summary>Answers Nothing when connected, and the error text when not.</summary>
         Public Function Connect(ip As String, port As Integer, timeOut As Integer) As String
@@ -35,8 +38,9 @@ Namespace Global.KA.MasterInterface
         End Function
 
         Public Sub Close()
-            If tcp IsNot Nothing Then tcp.Close()
+            Dim client = tcp
             tcp = Nothing
+            If client IsNot Nothing Then client.Close()
         End Sub
 
         Friend Sub Attach(regArea As HoldingRegArea)
@@ -73,6 +77,11 @@ Namespace Global.KA.MasterInterface
                         Array.Copy(values, a.holdingRegs, count)
                     End If
                     If a IsNot Nothing Then a.retString = Nothing
+                Catch ex As IO.IOException When client Is tcp
+                    If a IsNot Nothing Then a.retString = ex.Message
+                    readyFlag.Set()
+                    RaiseEvent ConnectionLost(ex.Message)
+                    Exit Do
                 Catch ex As Exception
                     If a IsNot Nothing Then a.retString = ex.Message
                     Thread.Sleep(500)
@@ -117,7 +126,7 @@ Namespace Global.KA.MasterInterface
             Dim done = 0
             While done < count
                 Dim n = stream.Read(buffer, done, count - done)
-                If n = 0 Then Throw New Exception("Modbus connection closed")
+                If n = 0 Then Throw New IO.IOException("Modbus connection closed")
                 done += n
             End While
             Return buffer

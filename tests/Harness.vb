@@ -48,6 +48,11 @@ Public Class RunningProgram
         WaitForServer()
     End Sub
 
+    ''' <summary>Ends the Washmaster PLC stand-in, so the program loses its link to it.</summary>
+    Public Sub StopWashmasterPlc()
+        plcs(0).Kill()
+    End Sub
+
     Private Sub StartPlc(file As String, ParamArray ports As Object())
         Dim standIn = Path.Combine(Root, "stubs", "PlcStandIn", "bin", "Debug", "net48")
         plcs.Add(Start("mono", "PlcStandIn.exe " & file & " " & String.Join(" ", ports), standIn))

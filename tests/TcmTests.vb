@@ -112,3 +112,16 @@ Public Class TcmTests
         End Using
     End Sub
 End Class
+
+Public Class LostPlcLinkTests
+    <Fact>
+    Public Sub J33_ALostWashmasterPlcLinkIsReportedAndTheProgramGoesOn()
+        Using program As New RunningProgram()
+            program.StopWashmasterPlc()
+            Assert.True(Eventually.Within(10, Function() program.Output.Contains("Modbus connection was lost")))
+            Using c As New Client(program.WsPort)
+                Assert.Equal(1, CInt(c.Ask("{""getTcmData"":{""tcmId"":1}}", "setTcmData")("tcmId")))
+            End Using
+        End Using
+    End Sub
+End Class
