@@ -332,8 +332,7 @@ Public Class DataManager
             Try
 
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.ValveSetupStart + (smsv.Id - 1) * smPLCMgr.ValveSetupBlockSize
                         smPLCMgr.NofRegs = smPLCMgr.ValveSetupBlockSize
                         If smPLCMgr IsNot Nothing Then
@@ -351,7 +350,7 @@ Public Class DataManager
                 Debug.Print(ex.ToString())
                 Debug.Print("Error. Could not get data from smplc.")
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
 
             smsv.id = oCol.Item(0)
             smsv.type = oCol.Item(1)
@@ -385,8 +384,7 @@ Public Class DataManager
             Try
 
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.PumpSetupStart + (smsp.Id - 1) * smPLCMgr.PumpSetupBlockSize
                         smPLCMgr.NofRegs = smPLCMgr.PumpSetupBlockSize
                         If smPLCMgr IsNot Nothing Then
@@ -404,7 +402,7 @@ Public Class DataManager
                 Debug.Print(ex.ToString())
                 Debug.Print("Error. Could not get data from smplc.")
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
 
             smsp.id = oCol.Item(0)
             smsp.type = oCol.Item(1)
@@ -779,11 +777,11 @@ Public Class DataManager
 
     Public Function getSmPlcData() As List(Of Integer)
         Dim oCol As New List(Of Integer)
+        Dim i As Integer
 
         Try
             For i = 1 To 10
-                If smPLCMgr.Busy = 0 Then
-                    smPLCMgr.Busy = -1
+                If smPLCMgr.TakeBusy() Then
                     smPLCMgr.StartAdd = smPLCMgr.SetupStartAddress
                     smPLCMgr.NofRegs = 19
                     If smPLCMgr IsNot Nothing Then
@@ -801,7 +799,7 @@ Public Class DataManager
             Debug.Print(ex.ToString())
             Debug.Print("Error. Could not get data from smplc.")
         End Try
-        smPLCMgr.Busy = 0
+        If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         Return oCol
     End Function
 
@@ -1307,8 +1305,7 @@ Public Class DataManager
                     oCol.Add(0)
                 Next
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.ValveSetupStart + (smsv.Id - 1) * smPLCMgr.ValveSetupBlockSize
                         smPLCMgr.NofRegs = smPLCMgr.ValveSetupBlockSize
                         If smPLCMgr IsNot Nothing Then
@@ -1325,7 +1322,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
         Return smsv
     End Function
@@ -1364,8 +1361,7 @@ Public Class DataManager
                     oCol.Add(0)
                 Next
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.PumpSetupStart + (smsp.Id - 1) * smPLCMgr.PumpSetupBlockSize
                         smPLCMgr.NofRegs = smPLCMgr.PumpSetupBlockSize
                         If smPLCMgr IsNot Nothing Then
@@ -1382,7 +1378,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
         Return smsp
     End Function
@@ -1398,8 +1394,7 @@ Public Class DataManager
             Try
                 oCol.Add(smrv.command)
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.ValvesCommandStart + smrv.id - 1
                         smPLCMgr.NofRegs = 1
                         If smPLCMgr IsNot Nothing Then
@@ -1415,7 +1410,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
 
         If smPLCMgr.ValvesSetPosStart > -1 AndAlso smrv.id >= 1 AndAlso smrv.id <= smPLCMgr.NofValves Then
@@ -1427,8 +1422,7 @@ Public Class DataManager
                 oCol.Add(smrv.setPos)
 
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.ValvesSetPosStart + smrv.id - 1
                         smPLCMgr.NofRegs = 1
                         If smPLCMgr IsNot Nothing Then
@@ -1444,7 +1438,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
         Return smrv
     End Function
@@ -1460,8 +1454,7 @@ Public Class DataManager
             Try
                 oCol.Add(smrp.command)
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.PumpsCommandStart + smrp.Id - 1
                         smPLCMgr.NofRegs = 1
                         If smPLCMgr IsNot Nothing Then
@@ -1477,7 +1470,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
 
         If smPLCMgr.PumpsSetpointStart > -1 AndAlso smrp.Id >= 1 AndAlso smrp.Id <= smPLCMgr.NofPumps Then
@@ -1489,8 +1482,7 @@ Public Class DataManager
                 oCol.Add(smrp.setPoint)
 
                 For i = 1 To 10
-                    If smPLCMgr.Busy = 0 Then
-                        smPLCMgr.Busy = -1
+                    If smPLCMgr.TakeBusy() Then
                         smPLCMgr.StartAdd = smPLCMgr.PumpsSetpointStart + smrp.Id - 1
                         smPLCMgr.NofRegs = 1
                         If smPLCMgr IsNot Nothing Then
@@ -1506,7 +1498,7 @@ Public Class DataManager
             Catch ex As Exception
                 Debug.Print(ex.ToString())
             End Try
-            smPLCMgr.Busy = 0
+            If i <= 10 Then smPLCMgr.Busy = 0 ' only a try that took the flag releases it
         End If
 
         Return smrp

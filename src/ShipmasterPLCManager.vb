@@ -8,7 +8,7 @@ Public Class ShipmasterPLCManager
     Private ret As Int16 = 0
 
     Private doWork As Boolean = True
-    Private mbBusy As Boolean = False
+    Private mbBusy As Integer = 0
     Private mbBusyAux As Boolean = False
 
     Private mbTcpClient As KA.MasterInterface.MBTcpClient
@@ -105,7 +105,7 @@ Public Class ShipmasterPLCManager
         ReDim mPumpsSetupCache(mNofPumps)
 
         ' Either connect can throw, and then the constructor fails before the polling thread is
-        ' created.
+        ' created. A failed aux connect closes the main client as well.
         Me.initModbus(Modbus_IP, Modbus_PORT)
         Me.initModbusAux(Modbus_IP, Modbus_PORT_Aux)
 
@@ -146,6 +146,7 @@ Public Class ShipmasterPLCManager
         st = Me.mbTcpClientAux.Connect(ip, port, Me.SleepTime)
         If Not st Is Nothing Then
             Me.mbTcpClientAux.Close()
+            Me.mbTcpClient.Close()
             Throw New Exception("Modbus Aux not started. Can't connect to Shipmaster PLC: " & st.ToString)
         End If
     End Sub
@@ -410,7 +411,8 @@ Public Class ShipmasterPLCManager
     End Property
 
     ''' <summary>
-    ''' The Boolean flag is exposed as Integer, so True reads as -1 and any non-zero value sets it.
+    ''' The flag reads -1 while taken and any non-zero value sets it. Take it with TakeBusy, which
+    ''' checks and sets it in one step, and set it to 0 only after taking it.
     ''' </summary>
     Public Property Busy() As Integer
         Get
@@ -421,6 +423,13 @@ Public Class ShipmasterPLCManager
 
         End Set
     End Property
+
+    ''' <summary>
+    ''' Takes the busy flag if it is free and answers whether this caller now holds it.
+    ''' </summary>
+    Public Function TakeBusy() As Boolean
+        Return Interlocked.CompareExchange(mbBusy, -1, 0) = 0
+    End Function
 
     Public Property BusyAux() As Integer
         Get
@@ -612,7 +621,7 @@ Public Class ShipmasterPLCManager
             If cnt * PollTime >= 10000 Then
                 cnt = 0
                 'get valve status
-                If mbBusy Then
+                If Not TakeBusy() Then
                     Continue Do
                 End If
 
@@ -620,7 +629,6 @@ Public Class ShipmasterPLCManager
 
                 Try
 
-                    mbBusy = True
                     ' 19 registers cover the handshake word at offset 0, the ready flag at offset
                     ' 3 and the layout at offsets 4 to 18.
                     Me.StartAdd = Me.mbStartAddress
@@ -645,7 +653,7 @@ Public Class ShipmasterPLCManager
                     ' clients after a 500 ms pause, and empty both setup caches. The setup blocks
                     ' are then loaded again from index 1. The Connect results are not checked
                     ' here.
-                    If Not (valvestatus(0) = 1) Then
+                    If Not (valvestatus.Count > 0 AndAlso valvestatus(0) = 1) Then
                         Try
                             Me.InitMudbusMasterParameters()
                             Me.mbTcpClient.Close()
@@ -674,10 +682,9 @@ Public Class ShipmasterPLCManager
                         ' Up to three tries, 500 ms apart, while the main client is busy. The loop
                         ' exits after the first attempt whether the write worked or not.
                         For trycounter = 1 To 3
-                            If Not (mbBusy) Then
+                            If TakeBusy() Then
                                 Dim writeRegList As New List(Of Integer)
                                 'Setup nof valves
-                                mbBusy = True
                                 ' Handshake block written at mbStartAddress: register 0 = 2,
                                 ' register 1 = NofValves - 2, register 2 = NofPumps. With
                                 ' NumberOfValves 42 and NumberOfPumps 6 it writes 2, 40, 6. The
@@ -705,9 +712,11 @@ Public Class ShipmasterPLCManager
                         Debug.Print("Error. Could not get data from smplc.")
                     End Try
 
-                    mbBusy = False
+                    ' Released only when the handshake write took it; the layout is then read
+                    ' and reset under the flag again.
+                    If trycounter <= 3 Then mbBusy = False
 
-                    If (mbBusy) Then
+                    If Not TakeBusy() Then
                         Continue Do
                     End If
 
@@ -983,7 +992,7 @@ Public Class ShipmasterPLCManager
                 If Me.mValveSetupStart > -1 And Me.mNofValves > 0 Then
                     Debug.Print("Populating valves cache.")
                     Try
-                        If mbBusy Then
+                        If Not TakeBusy() Then
                             Continue Do
                         End If
 
@@ -991,7 +1000,6 @@ Public Class ShipmasterPLCManager
 
 
                         Try
-                            mbBusy = True
                             mValveSetupInitIndex += 1
                             ' The block address is the start plus (index - 1) * block size. With
                             ' start 1000 and block size 16, valve 3 is read at 1032.
@@ -1052,7 +1060,7 @@ Public Class ShipmasterPLCManager
                 If Me.mPumpSetupStart > -1 And Me.mNofPumps > 0 Then
                     Debug.Print("Populating pumps cache.")
                     Try
-                        If mbBusy Then
+                        If Not TakeBusy() Then
                             Continue Do
                         End If
 
@@ -1060,7 +1068,6 @@ Public Class ShipmasterPLCManager
 
 
                         Try
-                            mbBusy = True
                             mPumpSetupInitIndex += 1
                             Me.StartAdd = Me.mPumpSetupStart + ((mPumpSetupInitIndex - 1) * mPumpSetupBlockSize)
                             Me.NofRegs = mPumpSetupBlockSize
