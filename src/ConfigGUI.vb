@@ -230,6 +230,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":     ""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeTcmData(tcm)
 
@@ -425,6 +426,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelSeaWaterDensity(swd)
 
@@ -436,6 +438,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDensity(sdv)
 
@@ -447,6 +450,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelAlarm(sla)
 
@@ -458,6 +462,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelAlarmPct(slap)
 
@@ -472,6 +477,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelTankCF(stcf)
 
@@ -484,6 +490,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelMP(slmp)
 
@@ -495,6 +502,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelMechOffs(slmo)
 
@@ -507,6 +515,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDensityMechOffs(sdmo)
 
@@ -518,6 +527,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftCF(sdrcf)
 
@@ -529,6 +539,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftMP(sdrmp)
 
@@ -541,6 +552,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftMechOffs(sdrmo)
 
@@ -600,7 +612,7 @@ Public Class ConfigGUI
                     Debug.Print(ex.ToString)
                     e = "{""error"": ""could not serialize data""}"
                 End Try
-                ldrltString = "{""setDensityLinearizationTables"":"
+                ldrltString = "{""setDraftLinearizationTable"":"
                 ldrltString += JsonConvert.SerializeObject(ldrlt)
                 ldrltString += "}"
                 sendToClient(session, ldrltString)
@@ -613,6 +625,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLinTabs(lllt)
 
@@ -624,6 +637,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeDensityLinTabs(ldlt)
 
@@ -635,6 +649,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeDraftLinTab(ldrlt)
 
@@ -651,6 +666,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeSmPlcData(x)
 
@@ -662,6 +678,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeRunningMode(trm)
 
@@ -690,6 +707,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeSmValveSetupData(smsv)
 
@@ -701,6 +719,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeSmValveRuntimeData(smrv)
 
@@ -751,6 +770,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeSmPumpSetupData(smsp)
 
@@ -762,6 +782,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeSmPumpRuntimeData(smrp)
 
@@ -804,6 +825,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeMoteDigitalOutput(mdo)
 
@@ -816,6 +838,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelGain(slg)
 
@@ -827,6 +850,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDensityGain(sdg)
 
@@ -838,6 +862,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftGain(sdrg)
 
@@ -849,6 +874,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelOffset(slf)
 
@@ -860,6 +886,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDensityOffset(sdf)
 
@@ -871,6 +898,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftOffset(sdrf)
 
@@ -883,6 +911,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelLevelRawInput(slw)
 
@@ -894,6 +923,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDensityRawInput(sdw)
 
@@ -905,6 +935,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeLevelDraftRawInput(sdrw)
 
@@ -915,6 +946,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 dataManager.storeMeshControl(mcd)
 
@@ -929,6 +961,7 @@ Public Class ConfigGUI
                 Catch ex As Exception
                     Debug.Print(ex.ToString)
                     e = "{""error"":""could not deserialize data""}"
+                    Exit Select
                 End Try
                 If Not tcmMacs Is Nothing Then
                     If UBound(tcmMacs) >= 0 Then
@@ -956,7 +989,8 @@ Public Class ConfigGUI
                 End Try
 
         End Select
-
+        'an error met above goes back to the client
+        If e <> jsonString Then sendToClient(session, e)
 
     End Sub
 
@@ -1117,7 +1151,7 @@ Public Class ConfigGUI
         End Try
 
         plcDataString = "{""setPlcData"":"
-        plcDataString += String.Join(",", iList.ToArray)
+        plcDataString += JsonConvert.SerializeObject(iList)
 
         plcDataString += "}"
 
@@ -1137,7 +1171,7 @@ Public Class ConfigGUI
         End Try
 
         smPlcDataString = "{""setSmPlcData"":"
-        smPlcDataString += String.Join(",", iList.ToArray)
+        smPlcDataString += JsonConvert.SerializeObject(iList)
 
         smPlcDataString += "}"
 

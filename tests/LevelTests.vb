@@ -153,7 +153,7 @@ Public Class LevelTests
             AssertSoon(twoSensors.Select(Function(n, i) CSng((i + 1) * 1.5)), Function() Tank(c, "LevelLinearizationTables", 3), twoSensors.ToArray)
             AssertSoon(twoSensors.Select(Function(n, i) CSng((i + 1) * 1.5)), Function() Tank(c, "DensityLinearizationTables", 2), twoSensors.ToArray)
             ' The draft table is answered under the name the program gives it.
-            AssertSoon(oneSensor.Select(Function(n, i) CSng((i + 1) * 1.5)), Function() c.Ask("{""getDraftLinearizationTable"":{""draftId"":2}}", "setDensityLinearizationTables"), oneSensor.ToArray)
+            AssertSoon(oneSensor.Select(Function(n, i) CSng((i + 1) * 1.5)), Function() c.Ask("{""getDraftLinearizationTable"":{""draftId"":2}}", "setDraftLinearizationTable"), oneSensor.ToArray)
         End Using
     End Sub
 

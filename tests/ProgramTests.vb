@@ -18,12 +18,11 @@ Public Class ProgramTests
             Plc.Write(program.WashmasterPort, 12348, 17)
             Assert.True(Eventually.Within(5, Function()
                                                  c.Send("{""getPlcData"":0}")
-                                                 Return c.Reply("setPlcData").Split(","c)(7) = "17"
+                                                 Return CInt(JArray.Parse(c.Reply("setPlcData"))(7)) = 17
                                              End Function))
             Assert.Equal("1234", c.Ask("{""getShipData"":0}", "setShipData")("orderNrKsa").ToString)
             Assert.Equal(2, c.Ask("{""getMoteData"":0}", "setMoteData").Count)
-            c.Send("{""getSmPlcData"":0}")
-            Assert.Equal(19, c.Reply("setSmPlcData").Split(","c).Length)
+            Assert.Equal(19, c.Ask("{""getSmPlcData"":0}", "setSmPlcData").Count)
         End Using
     End Sub
 
@@ -102,7 +101,7 @@ Public Class RestartTests
         Using program As New RunningProgram(startShipmasterPlc:=False)
             Using c As New Client(program.WsPort)
                 c.Send("{""getPlcData"":0}")
-                Assert.Equal("0,0,0,0,0,0,0,0", c.Reply("setPlcData"))
+                Assert.Equal("[0,0,0,0,0,0,0,0]", c.Reply("setPlcData"))
                 Assert.Equal(3, c.Ask("{""getKslTankData"":0}", "setKslTankData").Count)
             End Using
         End Using

@@ -25,6 +25,9 @@ Public Class TcmTests
             Assert.Equal(5, CInt(tcm("cargoAfter")))
             Assert.Equal(140, CInt(tcm("angleMax")))
             Assert.Equal(1, CInt(tcm("isSet")))
+            ' A record that does not deserialize is answered with an error.
+            c.Send("{""setTcmData"":{""tcmId"":3,""pitch"":""x""}}")
+            Assert.NotNull(c.Reply("error"))
         End Using
     End Sub
 
@@ -45,17 +48,14 @@ Public Class TcmTests
         Using c As New Client(program.WsPort)
             c.Send("{""setRunningMode"":{""tcmId"":4,""offlineTCM"":1,""offlineRpm"":12,""offlineRpmAvg"":11}}")
             Assert.True(Eventually.Within(5, Function() program.Sql("select offlineTCM from actTcmStatus where tcmId=4") = "1"))
-            c.Send("{""getPlcData"":0}")
-            Dim values = c.Reply("setPlcData").Split(","c)
-            Assert.Equal(8, values.Length)
-            Assert.Equal({"12", "11"}, values.Skip(6))
-            Dim registers = Plc.Read(program.WashmasterPort, FirstRegister, 6)
-            Assert.Equal(registers.Select(Function(r) r.ToString), values.Take(6))
+            Dim values = c.Ask("{""getPlcData"":0}", "setPlcData").Select(Function(v) CInt(v))
+            Assert.Equal(8, values.Count)
+            Assert.Equal({12, 11}, values.Skip(6))
+            Assert.Equal(Plc.Read(program.WashmasterPort, FirstRegister, 6), values.Take(6))
 
             c.Send("{""setRunningMode"":{""tcmId"":4,""offlineTCM"":0,""offlineRpm"":12,""offlineRpmAvg"":11}}")
-            c.Send("{""getPlcData"":0}")
             Dim own = Plc.Read(program.WashmasterPort, FirstRegister + 6, 2)
-            Assert.Equal(own.Select(Function(r) r.ToString), c.Reply("setPlcData").Split(","c).Skip(6))
+            Assert.Equal(own, c.Ask("{""getPlcData"":0}", "setPlcData").Skip(6).Select(Function(v) CInt(v)))
         End Using
     End Sub
 
