@@ -818,7 +818,7 @@ Public Class DataManager
             lshd.vesselType = 0
             Dim strFileName As String = kslMgr.getKSLFileName
             strFileName = Mid(strFileName, InStr(1, strFileName, "conf"))
-            strFileName = Mid(strFileName, 5, Len(strFileName) + 1 - InStr(1, strFileName, ".ksl"))
+            strFileName = Mid(strFileName, 5, InStr(1, strFileName, ".ksl") - 5)
             lshd.orderNrKsa = strFileName
         Catch ex As Exception
             Debug.Print(ex.ToString())
@@ -854,6 +854,7 @@ Public Class DataManager
             kslMgr.Save()
         Catch ex As Exception
             Debug.Print(ex.ToString())
+            Return 0
         End Try
         Return 1
     End Function
@@ -1626,6 +1627,7 @@ Public Class DataManager
 
             Catch ex As Exception
                 Debug.Print(ex.ToString())
+                Return Nothing
             End Try
         End If
         Return mdo
@@ -1641,6 +1643,7 @@ Public Class DataManager
 
             Catch ex As Exception
                 Debug.Print(ex.ToString())
+                Return Nothing
             End Try
         End If
         Return mcd
@@ -1662,9 +1665,9 @@ Public Class DataManager
             Dim mycommand = New SQLiteCommand(conn)
             mycommand.CommandText = "Select tcmId, isRunning, timeBegin, timeSet, angleMax, angleMin, pitch, isSet, offlineTCM from actTcmStatus ORDER BY tcmId ASC"
             Dim reader = mycommand.ExecuteReader()
-            Dim step_pitch As Integer
             While reader.Read()
                 Dim tsd As New TSD
+                Dim step_pitch As Integer = 0
                 tsd.tcmId = reader.Item("tcmId")
                 tsd.timeRun = Int(TimeRun(tsd.tcmId) / 60000.0)
                 tsd.isRunning = reader.Item("isRunning")
@@ -1991,7 +1994,7 @@ Public Class DataManager
                                     Dim mycommand = New SQLiteCommand(conn)
                                     Dim strCmd As String
                                     If TimeRun(i) = 0 Then
-                                        Dim strTime As String = DateTime.Now.ToString("yyyy-MM-dd HH: mm:ss")
+                                        Dim strTime As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
                                         strCmd = "UPDATE actTcmStatus Set isRunning=1, timeBegin='" & strTime & "' WHERE tcmid='" & i.ToString & "'"
                                     Else
                                         strCmd = "UPDATE actTcmStatus Set isRunning=1 WHERE tcmid='" & i.ToString & "'"
@@ -2044,7 +2047,7 @@ Public Class DataManager
                                             Dim mycommand = New SQLiteCommand(conn)
                                             Dim strCmd As String
                                             If TimeRun(i) = 0 Then
-                                                Dim strTime As String = DateTime.Now.ToString("yyyy-MM-dd HH: mm:ss")
+                                                Dim strTime As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
                                                 strCmd = "UPDATE actTcmStatus Set isRunning=1, timeBegin='" & strTime & "' WHERE tcmid='" & i.ToString & "'"
                                             Else
                                                 strCmd = "UPDATE actTcmStatus Set isRunning=1 WHERE tcmid='" & i.ToString & "'"
