@@ -75,6 +75,8 @@ Public Class ClientThread
             Return True
         Catch ex As Exception
             Debug.Print(ex.ToString)
+            cnn.Close()
+            mut.ReleaseMutex()
             Return False
         End Try
     End Function
@@ -90,7 +92,7 @@ Public Class ClientThread
         sb.AppendFormat(",""minutes_run"":""{0}""", cd.minutes_run)
         sb.AppendFormat(",""percent_run"":""{0}""", cd.percent_run)
         sb.AppendFormat(",""isrunning"":""{0}""", cd.isrunning)
-        sb.AppendFormat(",""status"":""{0}""", cd.status)
+        sb.AppendFormat(",""status"":""{0}""", System.Web.HttpUtility.JavaScriptStringEncode(cd.status))
         sb.AppendFormat(",""washmediaid"":""{0}""", cd.washmediaid)
         sb.AppendFormat(",""pulsetime"":""{0}""", cd.pulsetime)
         sb.AppendFormat(",""settime"":""{0}""", cd.settime)
@@ -102,7 +104,7 @@ Public Class ClientThread
         sb.AppendFormat(",""cargo_before_id"":""{0}""", cd.cargo_before_id)
         sb.AppendFormat(",""cargo_after_id"":""{0}""", cd.cargo_after_id)
         sb.AppendFormat(",""isauto"":""{0}""", cd.isauto)
-        sb.AppendFormat(",""ownnotes"":""{0}""", cd.ownnotes)
+        sb.AppendFormat(",""ownnotes"":""{0}""", System.Web.HttpUtility.JavaScriptStringEncode(cd.ownnotes))
         sb.AppendFormat(",""time_begin"":""{0}""", cd.time_begin)
         sb.AppendFormat(",""time_end"":""{0}""", cd.time_end)
         sb.AppendFormat(",""tankid"":""{0}""", cd.tankid)
@@ -145,7 +147,7 @@ Public Class ClientThread
             If client.status <> dr("status") Then
                 client.status = CType(dr("status"), String)
                 sendstring = True
-                sb.AppendFormat(",""status"":""{0}""", client.status)
+                sb.AppendFormat(",""status"":""{0}""", System.Web.HttpUtility.JavaScriptStringEncode(client.status))
             End If
 
             If client.washmediaid <> dr("washmediaid") Then
@@ -206,7 +208,7 @@ Public Class ClientThread
             If client.ownnotes <> dr("ownnotes") Then
                 client.ownnotes = CType(dr("ownnotes"), String)
                 sendstring = True
-                sb.AppendFormat(",""ownnotes"":""{0}""", client.ownnotes)
+                sb.AppendFormat(",""ownnotes"":""{0}""", System.Web.HttpUtility.JavaScriptStringEncode(client.ownnotes))
             End If
             If client.time_begin <> dr("time_begin") Then
                 client.time_begin = CType(dr("time_begin"), String)
@@ -244,6 +246,7 @@ Public Class ClientThread
         Catch ex As Exception
             Debug.Print(ex.ToString)
             Console.WriteLine("Exception in ClientThread. Message: " & ex.ToString)
+            cnn.Close()
         End Try
         Console.WriteLine("THREAD CLOSED")
         mut.ReleaseMutex()

@@ -17,15 +17,17 @@ Public Class cl_data
         ' Returns 1 if added, or -1 if the name exists. An existing value is left unchanged and no
         ' change is signalled.
         Dim returnVal As Integer = -1
-        Dim thisitem = m_allvalues.Find(Function(x As itemvalue) x.o_n = object_name)
+        SyncLock Me
+            Dim thisitem = m_allvalues.Find(Function(x As itemvalue) x.o_n = object_name)
 
-        If thisitem Is Nothing Then
+            If thisitem Is Nothing Then
 
 
-            m_allvalues.Add(New itemvalue(object_name, object_type, object_value))
-            m_sendvalues.Add(New itemvalue(object_name, object_type, object_value))
-            returnVal = 1
-        End If
+                m_allvalues.Add(New itemvalue(object_name, object_type, object_value))
+                m_sendvalues.Add(New itemvalue(object_name, object_type, object_value))
+                returnVal = 1
+            End If
+        End SyncLock
 
 
         Return returnVal
@@ -34,19 +36,21 @@ Public Class cl_data
     Function changeValue(ByVal object_name As String, ByVal object_value As String) As Integer
 
         Dim returnVal As Integer = -1
-        Try
-            Dim thisitem = m_allvalues.Find(Function(x As itemvalue) x.o_n = object_name)
-            thisitem.o_v = object_value
-            ' The same instance is appended each time, so repeated changes to one name add
-            ' duplicate entries until clearValues.
-            m_sendvalues.Add(thisitem)
-            returnVal = 1
-            hasChanged = True
-        Catch ex As Exception
-            ' An unknown name leaves thisitem as Nothing. The resulting exception lands here, and
-            ' -1 is returned.
-            Debug.Print(ex.ToString)
-        End Try
+        SyncLock Me
+            Try
+                Dim thisitem = m_allvalues.Find(Function(x As itemvalue) x.o_n = object_name)
+                thisitem.o_v = object_value
+                ' The same instance is appended each time, so repeated changes to one name add
+                ' duplicate entries until clearValues.
+                m_sendvalues.Add(thisitem)
+                returnVal = 1
+                hasChanged = True
+            Catch ex As Exception
+                ' An unknown name leaves thisitem as Nothing. The resulting exception lands here, and
+                ' -1 is returned.
+                Debug.Print(ex.ToString)
+            End Try
+        End SyncLock
         Return returnVal
     End Function
 

@@ -383,10 +383,13 @@ Public Class cl_handler
         ' disable since dataChanged can happen while sending
         sendtimer.Enabled = False
         ' This serializes separately from the next line, so the logged text is a second
-        ' serialization, not the exact string sent.
-        Console.WriteLine("SendTimer_" & serializer.Serialize(sendstring))
-        ref.sendToAllClients(serializer.Serialize(sendstring))
-        sendstring.clearValues()
+        ' serialization, not the exact string sent. The lock keeps a change from another thread
+        ' out until the sent values are cleared.
+        SyncLock sendstring
+            Console.WriteLine("SendTimer_" & serializer.Serialize(sendstring))
+            ref.sendToAllClients(serializer.Serialize(sendstring))
+            sendstring.clearValues()
+        End SyncLock
     End Sub
 
     Public Sub sendAllValues(ByVal session As WebSocketSession)
@@ -395,11 +398,12 @@ Public Class cl_handler
         stopWatch.Start()
         ' send new client all data read from modbus ( session_data)
 
-        sendstring.isNewClientConnected = True
-        ' Only this session receives the data. sendstring must already hold the full state before
-        ' this call, because it is cleared right after.
-        session.Send(serializer.Serialize(sendstring))
-        sendstring.clearValues()
+        ' Only this session receives the data. The changes still pending stay for the next broadcast
+        ' to every client.
+        SyncLock sendstring
+            sendstring.isNewClientConnected = True
+            session.Send(serializer.Serialize(sendstring))
+        End SyncLock
         stopWatch.Stop()
         Console.WriteLine("Time to getAllValues(): " & stopWatch.ElapsedMilliseconds.ToString & " ms")
         stopWatch.Reset()
@@ -487,6 +491,7 @@ Public Class cl_handler
             Return True
         Catch ex As Exception
             Debug.Print(ex.ToString())
+            cnn.Close()
             Return False
         End Try
     End Function

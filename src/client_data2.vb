@@ -34,7 +34,7 @@ Public Class client_data2
 
     '   private timer used to count and update minute on routine.
 
-    Private timerMinutes As New System.Timers.Timer(6000)
+    Private timerMinutes As New System.Timers.Timer(60000)
 
     Public Sub New()
         AddHandler timerMinutes.Elapsed, AddressOf countMinutes
@@ -252,11 +252,11 @@ Public Class client_data2
             End If
             m_isrunning = value
 
-            ' Interval is set back to 6000 on each start. Values other than 0 and 1 leave the
+            ' Interval is set back to 60000 (one minute) on each start. Values other than 0 and 1 leave the
             ' timer as it is.
             If m_isrunning = 1 Then
                 If timerMinutes.Enabled = False Then
-                    timerMinutes.Interval = 6000
+                    timerMinutes.Interval = 60000
                     timerMinutes.Enabled = True
 
                 End If
@@ -401,6 +401,10 @@ Public Class client_data2
             Return m_pulsetime
         End Get
         Set(ByVal value As Integer)
+            If value <> m_pulsetime Then
+                datahasChanged(True)
+            End If
+
             m_pulsetime = value
         End Set
     End Property
