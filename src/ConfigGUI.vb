@@ -80,7 +80,7 @@ Public Class ConfigGUI
             SetText("0", "Websocket server couldn't be started")
         End If
 
-        subsHash = New Hashtable
+        subsHash = Hashtable.Synchronized(New Hashtable)
     End Sub
 
     Private Function initWebsocket(wsIP As String, wsPORT As String, wsCISI As String, wsISTO As String) As Boolean
@@ -212,7 +212,7 @@ Public Class ConfigGUI
         Dim pos = InStr(jsonString, ":")
 
         'the first json string is inner sign. This should come from first string
-        firstInnerString = Mid(jsonString, 1, pos - 1)
+        firstInnerString = Mid(jsonString, 1, Math.Max(pos - 1, 0))
         firstInnerstring = firstInnerstring.Replace("""", "")
         firstInnerString = firstInnerString.Replace(":", "")
         firstInnerstring = firstInnerstring.Replace("{", "")
@@ -1302,6 +1302,7 @@ Public Class ConfigGUI
                     End If
             End Select
         End While
+        xmlReader.Close()
     End Sub
 
 

@@ -2148,6 +2148,7 @@ Public Class DataManager
                     End If
             End Select
         End While
+        xmlRead.Close()
     End Sub
     '========================================================================================================
     Private Sub InitShipMasterParameters()
@@ -2167,6 +2168,7 @@ Public Class DataManager
                     End If
             End Select
         End While
+        xmlRead.Close()
     End Sub
 
     Private Sub InitLevelMasterParameters()
@@ -2186,6 +2188,7 @@ Public Class DataManager
                     End If
             End Select
         End While
+        xmlRead.Close()
     End Sub
 
     Private Sub InitDataManagerParameters()
@@ -2205,6 +2208,7 @@ Public Class DataManager
                     End If
             End Select
         End While
+        xmlRead.Close()
     End Sub
 
     Function ElapsedTimeInMinutes(StartTime As String, EndTime As String) As Long

@@ -192,6 +192,7 @@ Public Class ShipmasterPLCManager
 
 
         End While
+        reader.Close()
 
     End Sub
 

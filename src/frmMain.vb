@@ -77,6 +77,7 @@ Public Class ModbusManager
                     End If
             End Select
         Loop
+        reader.Close()
     End Sub
     Private Sub disconnected(ByVal err As String) Handles mbTcpClient.ConnectionLost
         Console.WriteLine("Modbus connection was lost")
@@ -128,6 +129,7 @@ Public Class ModbusManager
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                mbTcpClient.Close()
             End If
         End If
         Me.disposedValue = True
