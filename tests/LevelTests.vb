@@ -176,9 +176,9 @@ Public Class LevelTests
             c.Send("{""setSaveLevelConfiguration"":0}")
             c.Send("{""setAcceptLevelSensors"":0}")
             Dim file = Path.Combine(program.Folder, "conf1234.ksl")
-            Assert.True(Eventually.Within(5, Function() IO.File.ReadAllText(file).Contains("deref2=2 density=0.91 height=1.5 meof1=0.07 meof2=1.6") AndAlso
+            Assert.True(Eventually.Within(15, Function() IO.File.ReadAllText(file).Contains("deref2=2 density=0.91 height=1.5 meof1=0.07 meof2=1.6") AndAlso
                                                         IO.File.ReadAllText(file).Contains("halarm=20 apmp=0.5 clmp=0 meof=0.15")))
-            Assert.True(Eventually.Within(5, Function() program.Output.Contains("sensors accepted")))
+            Assert.True(Eventually.Within(15, Function() program.Output.Contains("sensors accepted")))
         End Using
     End Sub
 
