@@ -252,8 +252,8 @@ Public Class client_data2
             End If
             m_isrunning = value
 
-            ' Interval is set back to 60000 (one minute) on each start. Values other than 0 and 1 leave the
-            ' timer as it is.
+            ' Interval is set back to 60000 (one minute) on each start. Values other than 0 and 1
+            ' leave the timer as it is.
             If m_isrunning = 1 Then
                 If timerMinutes.Enabled = False Then
                     timerMinutes.Interval = 60000
