@@ -48,7 +48,9 @@ Public Class ProgramTests
             c.Send("{""setTcmSubscriptionOn"":0}")
             Dim dropping = Enumerable.Range(1, 6).Select(Function(i) RawSubscriber()).ToList
             Thread.Sleep(500)
-            Assert.NotNull(c.Reply("setTcmSubscriptionData", 10))
+            ' Each connect and message is first written to the event log (about 0.25 s a line under
+            ' Mono once it is full), so the subscription can take several seconds to register.
+            Assert.NotNull(c.Reply("setTcmSubscriptionData", 30))
             ' The push has reached the first session and goes on to the others: they drop now.
             For Each tcp In dropping
                 tcp.Client.LingerState = New Net.Sockets.LingerOption(True, 0)
