@@ -90,7 +90,7 @@ Public Class ShipmasterPLCManager
     Private mPumpSetupInitIndex As Integer = 0
 
     Public Sub New()
-        Me.InitMudbusMasterParameters()
+        Me.InitModbusMasterParameters()
         ' ReDim takes the upper bound, so each array has NofValves + 1 or NofPumps + 1 elements,
         ' and slot 0 is unused. If the XML has no Shipmaster element, the count stays -1 and the
         ' arrays are empty.
@@ -152,7 +152,7 @@ Public Class ShipmasterPLCManager
     End Sub
 
 
-    Private Sub InitMudbusMasterParameters()
+    Private Sub InitModbusMasterParameters()
 
 
         Dim defXml As String = Application.StartupPath & "\generalserverconf.xml"
@@ -656,7 +656,7 @@ Public Class ShipmasterPLCManager
                     ' here.
                     If Not (valvestatus.Count > 0 AndAlso valvestatus(0) = 1) Then
                         Try
-                            Me.InitMudbusMasterParameters()
+                            Me.InitModbusMasterParameters()
                             Me.mbTcpClient.Close()
                             Me.mbTcpClientAux.Close()
                             System.Threading.Thread.Sleep(500)

@@ -34,7 +34,7 @@ Public Class ModbusManager
     Public Sub New()
         ' This must run first, because the register count, address and endpoint it loads are used
         ' by the ReDim and connect below.
-        InitMudbusMasterParameters()
+        InitModbusMasterParameters()
 
         ' Sized for mbNofRegs entries; for example, 2 registers gives indices 0 and 1.
         ReDim regs(mbNofRegs - 1)
@@ -54,7 +54,7 @@ Public Class ModbusManager
             Throw New Exception("Modbus not started. Can't connect to Washmaster PLC: " + st.ToString)
         End If
     End Sub
-    Private Sub InitMudbusMasterParameters()
+    Private Sub InitModbusMasterParameters()
         Dim fileName As String = Application.StartupPath & "\generalserverconf.xml"
         Dim reader As New XmlTextReader(fileName)
 
