@@ -213,9 +213,9 @@ Public Class ConfigGUI
 
         'the first json string is inner sign. This should come from first string
         firstInnerString = Mid(jsonString, 1, Math.Max(pos - 1, 0))
-        firstInnerstring = firstInnerstring.Replace("""", "")
+        firstInnerString = firstInnerString.Replace("""", "")
         firstInnerString = firstInnerString.Replace(":", "")
-        firstInnerstring = firstInnerstring.Replace("{", "")
+        firstInnerString = firstInnerString.Replace("{", "")
 
 
         innerString = Mid(jsonString, pos + 1, Len(jsonString) - pos - 1)

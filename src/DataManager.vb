@@ -39,7 +39,7 @@ Public Class DataManager
     Private TcmMoteMAC() As String
     Private CurrentAngle() As Single
     Private NofTCM As Integer
-    Private EnableHDLCPPP As Boolean = "False"
+    Private EnableHDLCPPP As Boolean = False
     Private NumberOfMotes As Integer = 1
     Private AngleThreshold As Single = 0.0F
     Private AngleMinDetectLevel As Single = 0.5F

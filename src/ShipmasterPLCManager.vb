@@ -647,7 +647,7 @@ Public Class ShipmasterPLCManager
                     Debug.Print(ex.ToString)
                     Debug.Print("Error. Could not get data from smplc.")
                 End Try
-                mbBusy = False
+                mbBusy = 0
 
                 If (Me.mInitSmPLC = False) Then
                     ' Not yet initialised and register 0 is not 1: reread the XML, reconnect both
@@ -715,7 +715,7 @@ Public Class ShipmasterPLCManager
 
                     ' Released only when the handshake write took it; the layout is then read
                     ' and reset under the flag again.
-                    If trycounter <= 3 Then mbBusy = False
+                    If trycounter <= 3 Then mbBusy = 0
 
                     If Not TakeBusy() Then
                         Continue Do
@@ -763,7 +763,7 @@ Public Class ShipmasterPLCManager
 
                     End Try
 
-                    mbBusy = False
+                    mbBusy = 0
 
                 End If
 
@@ -1045,7 +1045,7 @@ Public Class ShipmasterPLCManager
                             Debug.Print("Error. Could not get data from smplc.")
                             mValveSetupInitIndex -= 1
                         End Try
-                        mbBusy = False
+                        mbBusy = 0
 
                     Catch ex As Exception
                         Debug.Print(ex.ToString)
@@ -1119,7 +1119,7 @@ Public Class ShipmasterPLCManager
                             Debug.Print("Error. Could not get data from smplc.")
                             mPumpSetupInitIndex -= 1
                         End Try
-                        mbBusy = False
+                        mbBusy = 0
 
                     Catch ex As Exception
                         Debug.Print(ex.ToString)
