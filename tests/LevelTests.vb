@@ -1,6 +1,6 @@
 Imports System.IO
 
-' J14 to J25: the tank gauging system. In the stand-in ship tank 1 is measured by radar, tank 2 by
+' The tank gauging system. In the stand-in ship tank 1 is measured by radar, tank 2 by
 ' pressure (its density device reads radars 1 and 2), draft 1 by pressure and draft 2 by radar.
 <Collection("Program")>
 Public Class LevelTests
@@ -30,7 +30,7 @@ Public Class LevelTests
     End Function
 
     <Fact>
-    Public Sub J14_TankDataAndCodes()
+    Public Sub TankDataAndCodes()
         Using c As New Client(program.WsPort)
             Dim tanks = c.Ask("{""getKslTankData"":0}", "setKslTankData")
             Assert.Equal({"COT1", "COT2", "SLOP"}, tanks.Select(Function(t) t("TankCode").ToString))
@@ -41,7 +41,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J15_ShipDataTakesTheOrderNumberFromTheConfigurationFileName()
+    Public Sub ShipDataTakesTheOrderNumberFromTheConfigurationFileName()
         Using c As New Client(program.WsPort)
             Dim ship = c.Ask("{""getShipData"":0}", "setShipData")
             Assert.Equal("1234", ship("orderNrKsa").ToString)
@@ -52,7 +52,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J16_TankSettingsJoinTheDatabaseAndTheGaugingSystem()
+    Public Sub TankSettingsJoinTheDatabaseAndTheGaugingSystem()
         Using c As New Client(program.WsPort)
             Dim settings = Tank(c, "TankSettingsData", 2)
             Assert.Equal("COT2", settings("tankCode").ToString)
@@ -64,7 +64,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J17_DraftSettings()
+    Public Sub DraftSettings()
         Using c As New Client(program.WsPort)
             Dim settings = Draft(c, 1)
             Assert.Equal("DAFT", settings("draftCode").ToString)
@@ -74,7 +74,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J18_MeasuringPoints()
+    Public Sub MeasuringPoints()
         Using c As New Client(program.WsPort)
             Dim points = Tank(c, "MeasuringPointsSettingsData", 2)
             Assert.Equal("COT2_P1", points("sensorName1").ToString)
@@ -85,7 +85,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J19_SeaWaterDensity()
+    Public Sub SeaWaterDensity()
         Using c As New Client(program.WsPort)
             Assert.Equal(1.025F, CSng(c.Ask("{""getSeaWaterDensity"":0}", "setSeaWaterDensity")("SWDensity")))
             c.Send("{""setSeaWaterDensity"":{""SWDensity"":1.031}}")
@@ -94,7 +94,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J20_TankAndDraftParametersReachTheGaugingSystem()
+    Public Sub TankAndDraftParametersReachTheGaugingSystem()
         Using c As New Client(program.WsPort)
             c.Send("{""setDensity"":{""tankId"":3,""density"":0.955}}")
             c.Send("{""setLevelAlarm"":{""tankId"":3,""HA"":16.8,""LA"":0.8}}")
@@ -112,7 +112,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J21_CalibrationTakesTheSensorTypeOfEachDevice()
+    Public Sub CalibrationTakesTheSensorTypeOfEachDevice()
         Using c As New Client(program.WsPort)
             ' Density calibration of tank 2 goes to the radars its density device reads.
             c.Send("{""setDensityGain"":{""tankId"":2,""gain1"":1.3,""gain2"":1.4}}")
@@ -142,7 +142,7 @@ Public Class LevelTests
     End Function
 
     <Fact>
-    Public Sub J22_LinearizationTablesAreAnsweredAsSet()
+    Public Sub LinearizationTablesAreAnsweredAsSet()
         Dim points = Enumerable.Range(1, 6)
         Dim twoSensors = {"A", "B"}.SelectMany(Function(s) points.SelectMany(Function(p) {"x" & p & s, "y" & p & s})).ToList
         Dim oneSensor = points.SelectMany(Function(p) {"x" & p, "y" & p}).ToList
@@ -158,7 +158,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J23_AcceptingATanksAlarmRemovesItFromTheList()
+    Public Sub AcceptingATanksAlarmRemovesItFromTheList()
         Using c As New Client(program.WsPort)
             Assert.Contains("00LE003", c.Ask("{""getAlarmList"":0}", "setAlarmList").ToString)
             c.Send("{""setAlarmAccept"":{""tankId"":3}}")
@@ -169,7 +169,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J24_SaveWritesTheConfigurationAndSensorsAreAccepted()
+    Public Sub SaveWritesTheConfigurationAndSensorsAreAccepted()
         Using c As New Client(program.WsPort)
             c.Send("{""setDensityMechOffs"":{""tankId"":2,""mechoff1"":0.07,""mechoff2"":1.6}}")
             c.Send("{""setDraftMechOffs"":{""draftId"":1,""mechoff"":0.15}}")
@@ -183,7 +183,7 @@ Public Class LevelTests
     End Sub
 
     <Fact>
-    Public Sub J25_DraftAndTankSubscriptionsPushTheirData()
+    Public Sub DraftAndTankSubscriptionsPushTheirData()
         Using c As New Client(program.WsPort)
             c.Send("{""setDraftSubscriptionOn"":0}")
             Dim drafts = JToken.Parse(c.Reply("setDraftSubscriptionData", 10))

@@ -1,6 +1,6 @@
 Imports System.IO
 
-' J12 and J13: the mote gateway.
+' The mote gateway.
 <Collection("Program")>
 Public Class MoteTests
     Private ReadOnly program As SharedProgram
@@ -10,7 +10,7 @@ Public Class MoteTests
     End Sub
 
     <Fact>
-    Public Sub J12_MoteReadingsAndCommandsPassThroughTheGateway()
+    Public Sub MoteReadingsAndCommandsPassThroughTheGateway()
         Using c As New Client(program.WsPort)
             Dim motes = c.Ask("{""getMoteData"":0}", "setMoteData")
             Assert.Equal("00-17-0D-00-00-38-01-01", motes(0)("moteMac").ToString)
@@ -29,7 +29,7 @@ End Class
 
 Public Class AngleDetectionTests
     <Fact>
-    Public Sub J13_AnAngleChangeOverTheThresholdMarksTheMotesTcmRunning()
+    Public Sub AnAngleChangeOverTheThresholdMarksTheMotesTcmRunning()
         Dim configure = Sub(config As Xml.Linq.XDocument)
                             config.Root.Element("Washmaster").SetAttributeValue("AngleThreshold", "2")
                             config.Root.Element("Washmaster").SetAttributeValue("AnglePollTime", "1000")

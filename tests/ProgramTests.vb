@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 Imports System.Threading
 
-' J1 to J3: start, sessions and restart of the program.
+' Start, sessions and restart of the program.
 <Collection("Program")>
 Public Class ProgramTests
     Private ReadOnly program As SharedProgram
@@ -11,7 +11,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub J1_StartOpensTheWindowAndConnectsEveryPart()
+    Public Sub StartOpensTheWindowAndConnectsEveryPart()
         Dim windows = Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}).StandardOutput.ReadToEnd
         Assert.Contains("""GENERAL MANAGER     version: ", windows)
         Using c As New Client(program.WsPort)
@@ -27,7 +27,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub J2_EverySessionHasItsMessagesEchoed()
+    Public Sub EverySessionHasItsMessagesEchoed()
         Using first As New Client(program.WsPort)
             Using second As New Client(program.WsPort)
                 second.Send("{""hello"":2}")
@@ -43,7 +43,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub J2_SubscribedClientsThatDropDuringThePushDoNotEndTheProgram()
+    Public Sub SubscribedClientsThatDropDuringThePushDoNotEndTheProgram()
         Using c As New Client(program.WsPort)
             c.Send("{""setTcmSubscriptionOn"":0}")
             Dim dropping = Enumerable.Range(1, 6).Select(Function(i) RawSubscriber()).ToList
@@ -83,7 +83,7 @@ End Class
 
 Public Class RestartTests
     <Fact>
-    Public Sub J3_RestartManagerStartsANewProgramOnTheSamePort()
+    Public Sub RestartManagerStartsANewProgramOnTheSamePort()
         Using program As New RunningProgram()
             Using c As New Client(program.WsPort)
                 c.Send("{""restartManager"":0}")
@@ -99,7 +99,7 @@ Public Class RestartTests
     End Sub
 
     <Fact>
-    Public Sub J1_WithoutTheShipmasterPlcTheRestStillStarts()
+    Public Sub WithoutTheShipmasterPlcTheRestStillStarts()
         Using program As New RunningProgram(startShipmasterPlc:=False)
             Using c As New Client(program.WsPort)
                 c.Send("{""getPlcData"":0}")

@@ -1,4 +1,4 @@
-' J26 to J32: valves and pumps of the Shipmaster PLC. The stand-in PLC publishes its layout at
+' Valves and pumps of the Shipmaster PLC. The stand-in PLC publishes its layout at
 ' 9899: valve setup blocks at 10000, pump setup blocks at 10100, valve commands at 10200, valve
 ' set positions at 10220, actual positions at 10230, pump commands at 10240, pump set points at
 ' 10290, the heartbeat at 10300.
@@ -22,7 +22,7 @@ Public Class ShipmasterTests
     End Function
 
     <Fact>
-    Public Sub J26_RegistersAtTheStartAddressAreReadAndWritten()
+    Public Sub RegistersAtTheStartAddressAreReadAndWritten()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Dim registers = c.Ask("{""getSmPlcData"":0}", "setSmPlcData").Select(Function(r) CInt(r))
@@ -35,7 +35,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J27_ValveSetupIsReadCachedAndWritten()
+    Public Sub ValveSetupIsReadCachedAndWritten()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Assert.Equal(121, CInt(c.Ask("{""getSmValveSetupData"":{""id"":3}}", "setSmValveSetupData")("lsOpenHwAddr")))
@@ -47,7 +47,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J28_PumpSetupIsReadCachedAndWritten()
+    Public Sub PumpSetupIsReadCachedAndWritten()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Assert.Equal(225, CInt(c.Ask("{""getSmPumpSetupData"":{""id"":2}}", "setSmPumpSetupData")("getRevsHwAddr")))
@@ -58,7 +58,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J29_CommandsAndSetPointsAreWrittenToThePlc()
+    Public Sub CommandsAndSetPointsAreWrittenToThePlc()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             c.Send("{""setSmValveRuntimeData"":{""id"":2,""setPos"":50,""command"":3}}")
@@ -68,7 +68,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J30_ValveAndPumpSubscriptionsPushThePolledValues()
+    Public Sub ValveAndPumpSubscriptionsPushThePolledValues()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Plc.Write(program.ShipmasterPort, 10230, 42)
@@ -83,7 +83,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J31_InitSmPlcRepeatsTheHandshake()
+    Public Sub InitSmPlcRepeatsTheHandshake()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             Assert.Equal({2, 4, 2, 0}, Plc.Read(program.ShipmasterPort, StartAddress, 4))
@@ -96,7 +96,7 @@ Public Class ShipmasterTests
     End Sub
 
     <Fact>
-    Public Sub J32_TheLastTwoValveStatusesCarryTheCommunicationFlags()
+    Public Sub TheLastTwoValveStatusesCarryTheCommunicationFlags()
         Using c As New Client(program.WsPort)
             WaitForSetupCaches(c)
             c.Send("{""setSmValveSubscriptionOn"":0}")

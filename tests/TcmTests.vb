@@ -1,6 +1,6 @@
 Imports System.Threading
 
-' J5 to J11: tank cleaning machines, the washmaster database and the Washmaster PLC.
+' Tank cleaning machines, the washmaster database and the Washmaster PLC.
 <Collection("Program")>
 Public Class TcmTests
     Private ReadOnly program As SharedProgram
@@ -16,7 +16,7 @@ Public Class TcmTests
     End Function
 
     <Fact>
-    Public Sub J5_SetTcmDataIsAnsweredByGetTcmDataWithTheDefaultPitchForZero()
+    Public Sub SetTcmDataIsAnsweredByGetTcmDataWithTheDefaultPitchForZero()
         Using c As New Client(program.WsPort)
             c.Send(TcmData(3, 0, 45, 1))
             Dim tcm = c.Ask("{""getTcmData"":{""tcmId"":3}}", "setTcmData")
@@ -32,7 +32,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J6_RpmAboveZeroMarksTheTcmRunningAndZeroStopsIt()
+    Public Sub RpmAboveZeroMarksTheTcmRunningAndZeroStopsIt()
         Plc.Write(program.WashmasterPort, FirstRegister + 2, 30)
         Assert.True(Eventually.Within(10, Function() program.Sql("select isRunning from actTcmStatus where tcmId=2") = "1"))
         Assert.NotEqual("", program.Sql("select timeBegin from actTcmStatus where tcmId=2"))
@@ -44,7 +44,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J7_OfflineModeReplacesThatTcmsRegistersUntilItIsSwitchedOff()
+    Public Sub OfflineModeReplacesThatTcmsRegistersUntilItIsSwitchedOff()
         Using c As New Client(program.WsPort)
             c.Send("{""setRunningMode"":{""tcmId"":4,""offlineTCM"":1,""offlineRpm"":12,""offlineRpmAvg"":11}}")
             Assert.True(Eventually.Within(5, Function() program.Sql("select offlineTCM from actTcmStatus where tcmId=4") = "1"))
@@ -60,7 +60,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J8_SubscriptionPushesCleaningTimeUntilSwitchedOff()
+    Public Sub SubscriptionPushesCleaningTimeUntilSwitchedOff()
         Using c As New Client(program.WsPort)
             c.Send(TcmData(1, 3, 60, 1))
             Plc.Write(program.WashmasterPort, FirstRegister + 1, 25)
@@ -79,7 +79,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J9_ReportShowsCleaningTimeFromTheAverageRpmAndProgress()
+    Public Sub ReportShowsCleaningTimeFromTheAverageRpmAndProgress()
         Using c As New Client(program.WsPort)
             c.Send(TcmData(1, 4, 60, 1))
             Plc.Write(program.WashmasterPort, FirstRegister + 1, 20)
@@ -96,7 +96,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J10_IniTcmDataClearsRunAndSetState()
+    Public Sub IniTcmDataClearsRunAndSetState()
         program.Sql("update actTcmStatus set isSet=1, isRunning=1, timeBegin='2026-01-01 10:00:00' where tcmId=4")
         Using c As New Client(program.WsPort)
             c.Send("{""iniTcmData"":0}")
@@ -105,7 +105,7 @@ Public Class TcmTests
     End Sub
 
     <Fact>
-    Public Sub J11_SetTcmMacStoresEachMac()
+    Public Sub SetTcmMacStoresEachMac()
         Using c As New Client(program.WsPort)
             c.Send("{""setTcmMac"":[{""tcmId"":3,""moteMac"":""AA-01""},{""tcmId"":4,""moteMac"":""AA-02""}]}")
             Assert.True(Eventually.Within(5, Function() program.Sql("select moteMAC from actTcmStatus where tcmId in (3, 4) order by tcmId") = "AA-01" & vbLf & "AA-02"))
@@ -115,7 +115,7 @@ End Class
 
 Public Class LostPlcLinkTests
     <Fact>
-    Public Sub J33_ALostWashmasterPlcLinkIsReportedAndTheProgramGoesOn()
+    Public Sub ALostWashmasterPlcLinkIsReportedAndTheProgramGoesOn()
         Using program As New RunningProgram()
             program.StopWashmasterPlc()
             Assert.True(Eventually.Within(10, Function() program.Output.Contains("Modbus connection was lost")))
