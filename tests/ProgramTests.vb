@@ -87,6 +87,9 @@ Public Class RestartTests
         Using program As New RunningProgram()
             Using c As New Client(program.WsPort)
                 c.Send("{""restartManager"":0}")
+                ' Closed only once the program has the message: under load a close right behind it
+                ' reached the server first, which then dropped the message.
+                Assert.NotNull(c.Reply("echo"))
             End Using
             Assert.True(program.Program.WaitForExit(20000))
             program.WaitForServer()
