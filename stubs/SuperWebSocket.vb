@@ -106,6 +106,9 @@ Namespace Global.SuperWebSocket
             Dim address As IPAddress = If(config.Ip = "Any", IPAddress.Any, IPAddress.Parse(config.Ip))
             server = New WebSocketSharp.Server.WebSocketServer(address, config.Port)
             server.ReuseAddress = True
+            ' Only the configured idle clearing closes sessions, not the library's own sweep of those
+            ' that miss a ping (under load a busy client misses it).
+            server.KeepClean = False
             ' The per-message deflate offer of clients is not taken up: they get plain text frames.
             server.AddWebSocketService(Of SessionBehavior)("/", Sub(behavior)
                                                                      behavior.Server = Me
