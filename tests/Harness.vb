@@ -99,12 +99,24 @@ Public Class RunningProgram
         Loop
     End Sub
 
+    Private Shared ReadOnly portPicker As New Random()
+
+    ''' <summary>A free port below Linux's ephemeral range (32768 up), so that no outgoing connection
+    ''' takes it as its own local port before the program or a stand-in listens on it.</summary>
     Public Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
+        Do
+            Dim port As Integer
+            SyncLock portPicker
+                port = portPicker.Next(20000, 32768)
+            End SyncLock
+            Dim l As New TcpListener(IPAddress.Loopback, port)
+            Try
+                l.Start()
+                l.Stop()
+                Return port
+            Catch ex As SocketException
+            End Try
+        Loop
     End Function
 
     ''' <summary>Runs a query on a database of the program's folder with the sqlite3 shell.</summary>
