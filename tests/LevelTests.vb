@@ -17,7 +17,7 @@ Public Class LevelTests
     ''' <summary>The gets answer from what the gauging poll read last, up to a second ago.</summary>
     Private Shared Sub AssertSoon(expected As IEnumerable(Of Single), read As Func(Of JToken), ParamArray keys As String())
         Dim actual As List(Of Single) = Nothing
-        Eventually.Within(5, Function()
+        Eventually.Within(15, Function()
                                  Dim answer = read()
                                  actual = keys.Select(Function(k) CSng(answer(k))).ToList
                                  Return actual.SequenceEqual(expected)

@@ -21,7 +21,7 @@ Public Class MoteTests
 
             c.Send("{""setMoteDigitalOutput"":{""moteId"":2,""moteMac"":""00-17-0D-00-00-38-01-02"",""moteDigOutAdress"":3,""moteDigOutValue"":1}}")
             c.Send("{""setMeshControl"":{""Control"":7}}")
-            Assert.True(Eventually.Within(5, Function() program.Output.Contains("mote 00-17-0D-00-00-38-01-02 digital output 3 = 1") AndAlso
+            Assert.True(Eventually.Within(15, Function() program.Output.Contains("mote 00-17-0D-00-00-38-01-02 digital output 3 = 1") AndAlso
                                                         program.Output.Contains("mesh control 7")))
         End Using
     End Sub

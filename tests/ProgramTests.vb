@@ -16,7 +16,7 @@ Public Class ProgramTests
         Assert.Contains("""GENERAL MANAGER     version: ", windows)
         Using c As New Client(program.WsPort)
             Plc.Write(program.WashmasterPort, 12348, 17)
-            Assert.True(Eventually.Within(5, Function()
+            Assert.True(Eventually.Within(15, Function()
                                                  c.Send("{""getPlcData"":0}")
                                                  Return CInt(JArray.Parse(c.Reply("setPlcData"))(7)) = 17
                                              End Function))

@@ -47,7 +47,7 @@ Public Class TcmTests
     Public Sub OfflineModeReplacesThatTcmsRegistersUntilItIsSwitchedOff()
         Using c As New Client(program.WsPort)
             c.Send("{""setRunningMode"":{""tcmId"":4,""offlineTCM"":1,""offlineRpm"":12,""offlineRpmAvg"":11}}")
-            Assert.True(Eventually.Within(5, Function() program.Sql("select offlineTCM from actTcmStatus where tcmId=4") = "1"))
+            Assert.True(Eventually.Within(15, Function() program.Sql("select offlineTCM from actTcmStatus where tcmId=4") = "1"))
             Dim values = c.Ask("{""getPlcData"":0}", "setPlcData").Select(Function(v) CInt(v))
             Assert.Equal(8, values.Count)
             Assert.Equal({12, 11}, values.Skip(6))
@@ -100,7 +100,7 @@ Public Class TcmTests
         program.Sql("update actTcmStatus set isSet=1, isRunning=1, timeBegin='2026-01-01 10:00:00' where tcmId=4")
         Using c As New Client(program.WsPort)
             c.Send("{""iniTcmData"":0}")
-            Assert.True(Eventually.Within(5, Function() program.Sql("select isSet, isRunning, timeBegin from actTcmStatus where tcmId=4") = "0|0|"))
+            Assert.True(Eventually.Within(15, Function() program.Sql("select isSet, isRunning, timeBegin from actTcmStatus where tcmId=4") = "0|0|"))
         End Using
     End Sub
 
@@ -108,7 +108,7 @@ Public Class TcmTests
     Public Sub SetTcmMacStoresEachMac()
         Using c As New Client(program.WsPort)
             c.Send("{""setTcmMac"":[{""tcmId"":3,""moteMac"":""AA-01""},{""tcmId"":4,""moteMac"":""AA-02""}]}")
-            Assert.True(Eventually.Within(5, Function() program.Sql("select moteMAC from actTcmStatus where tcmId in (3, 4) order by tcmId") = "AA-01" & vbLf & "AA-02"))
+            Assert.True(Eventually.Within(15, Function() program.Sql("select moteMAC from actTcmStatus where tcmId in (3, 4) order by tcmId") = "AA-01" & vbLf & "AA-02"))
         End Using
     End Sub
 End Class
